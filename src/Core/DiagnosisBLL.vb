@@ -1,0 +1,5 @@
+Namespace Cylaza.Mediware.CAS.Core
+    ' The antenatal card only creates one.
+    Public Class DiagnosisBLL
+    End Class
+End Namespace
