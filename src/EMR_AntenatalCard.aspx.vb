@@ -379,7 +379,7 @@ Public Class EMR_AntenatalCard
                     'Add new Row
 
                     curItem = rptCourseDetail.Controls(rptCourseDetail.Controls.Count - 1).Controls(0)
-                    If dt.Select("AC_SLNO='" & (CType(curItem.FindControl("hidfooterItemSlno"), HtmlInputHidden)).Value & "'").Count <> 0 Or hidMode.Value = "E" Then
+                    If dt.Select("AC_SLNO='" & (CType(curItem.FindControl("hidfooterItemSlno"), HtmlInputHidden)).Value & "'").Count <> 0 And hidMode.Value = "E" Then
                         hidMode.Value = ""
                         dr = dt.Select("AC_SLNO='" & (CType(curItem.FindControl("hidfooterItemSlno"), HtmlInputHidden)).Value & "'").FirstOrDefault
                     Else

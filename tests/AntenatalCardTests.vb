@@ -62,13 +62,16 @@ Public Class AntenatalCardTests
         Assert.Equal({"01/12/2026", "08/12/2026"}, Values(card, Course, "hidDate"))
 
         card.Post(card.Names(Course, "imgEdit")(0))
+        card.Post(card.Names(Course, "imgDelete")(1))
+        card.Fill(Course, "txtfooterdate", "15/12/2026")
+        card.Post(card.Footer(Course, "imgAdd"))
+        Assert.Equal({"01/12/2026", "15/12/2026"}, Values(card, Course, "hidDate"))
+
+        card.Post(card.Names(Course, "imgEdit")(0))
         Assert.Equal("60", card.Fields(card.Footer(Course, "txtfooterWeight")))
         card.Fill(Course, "txtfooterWeight", "61")
         card.Post(card.Footer(Course, "imgAdd"))
         Assert.Equal({"61", ""}, Values(card, Course, "hidWeight"))
-
-        card.Post(card.Names(Course, "imgDelete")(1))
-        Assert.Equal({"01/12/2026"}, Values(card, Course, "hidDate"))
     End Sub
 
     <Fact>
