@@ -9,6 +9,8 @@
     <script src="Scripts/jquery-1.10.2.min.js"></script>
     <script src="Scripts/jquery-ui-1.8.20.min.js"></script>
     <script>
+        // jQuery UI 1.8's datepicker reads $.browser, which jQuery 1.9 dropped.
+        $.browser = $.browser || {};
         function setDatePicker() {
             $(function () { $('input.date').datepicker({ dateFormat: 'dd/mm/yy' }); });
         }
