@@ -79,6 +79,9 @@ Public Class AntenatalCardTests
         Dim card As New CardPage(CardPage.NewPatient)
         card.Post(card.Footer(Investigations, "imgAdd"))
         Assert.True(card.Shows("Warning", "Obstetric Date cannot be blank"))
+        card.Fill(Investigations, "txtDate", "31/02/2026")
+        card.Post(card.Footer(Investigations, "imgAdd"))
+        Assert.True(card.Shows("Warning", "Invalid Date "))
         Assert.Empty(card.Names(Investigations, "hidDate"))
 
         card.Fill(Investigations, "txtDate", "01/12/2026", "txtHb", "11")
