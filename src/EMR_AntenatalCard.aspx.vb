@@ -299,7 +299,8 @@ Public Class EMR_AntenatalCard
                     rptInvestigations.Controls(rptInvestigations.Controls.Count - 1).Controls(0).FindControl("txtDate").Focus()
             End Select
         Catch ex As Exception
-
+            Dim iGenFunction As New GenFunction
+            iGenFunction.AddToLogFile("Method : " & MethodBase.GetCurrentMethod.Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
         End Try
     End Sub
 
@@ -512,6 +513,7 @@ Public Class EMR_AntenatalCard
                 Dim args As New CommandEventArgs(imgAdd.CommandName, imgAdd.CommandArgument)
                 Dim repeaterCommand As New System.Web.UI.WebControls.RepeaterCommandEventArgs(CType(rptCourseDetail.Controls(rptCourseDetail.Controls.Count - 1), RepeaterItem), imgAdd, args)
                 rptCourseDetail_ItemCommand(imgAdd, repeaterCommand)
+                If ViewState("Added") <> "Y" Then Return
             End If
 
             If CType(rptInvestigations.Controls(rptInvestigations.Controls.Count - 1).FindControl("txtDate"), HtmlInputText).Value <> "" Then
@@ -519,6 +521,7 @@ Public Class EMR_AntenatalCard
                 Dim args As New CommandEventArgs(imgAdd.CommandName, imgAdd.CommandArgument)
                 Dim repeaterCommand As New System.Web.UI.WebControls.RepeaterCommandEventArgs(CType(rptInvestigations.Controls(rptInvestigations.Controls.Count - 1), RepeaterItem), imgAdd, args)
                 rptInvestigations_ItemCommand(imgAdd, repeaterCommand)
+                If ViewState("Added") <> "Y" Then Return
             End If
 
             SaveCourseDetails()
@@ -689,6 +692,7 @@ Public Class EMR_AntenatalCard
 
         Catch ex As Exception
             iGenFunction.AddToLogFile("Method : " & MethodBase.GetCurrentMethod.Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
+            RunScript("ShowError('Error','Failed to save details');")
         End Try
 
     End Sub

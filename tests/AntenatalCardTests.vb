@@ -115,7 +115,17 @@ Public Class AntenatalCardTests
         Assert.True(card.Shows("Warning", "Date cannot be blank"))
 
         card.Fields("txtRemarks") = "No blood group"
+        card.Fill(Course, "txtfooterdate", "31/02/2026")
+        card.Post("btSave")
+        Assert.True(card.Shows("Warning", "Invalid Date "))
+        Assert.Equal("31/02/2026", card.Fields(card.Footer(Course, "txtfooterdate")))
         card.Fill(Course, "txtfooterdate", "01/12/2026")
+        card.Fill(Investigations, "txtDate", "31/02/2026")
+        card.Post("btSave")
+        Assert.True(card.Shows("Warning", "Invalid Date "))
+        Assert.Equal("", New CardPage(patientNo).Fields("hidOPNKey"))
+
+        card.Fill(Investigations, "txtDate", "")
         card.Post("btSave")
         Assert.True(card.Shows("Info", "Data saved successfully"))
         card = New CardPage(patientNo)
