@@ -496,9 +496,8 @@ Public Class EMR_AntenatalCard
 
             End If
         Catch ex As Exception
-            Dim ex1 As Exception = ex
             Dim iGenFunction As New GenFunction
-            iGenFunction.AddToLogFile("Method : " & MethodBase.GetCurrentMethod.Name & " , Exception: " & ex1.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex1, "", "")
+            iGenFunction.AddToLogFile("Method : " & MethodBase.GetCurrentMethod.Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
 
         End Try
     End Sub
