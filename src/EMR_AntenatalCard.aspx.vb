@@ -707,7 +707,7 @@ Public Class EMR_AntenatalCard
 
 
     Sub LoadAntenatalCard()
-        Dim ANBll As New AntenatalBLL, BBL As New DiagnosisBLL, ssBll As New SettingsBLL, dsett As New DoctorSettingsDto, dtIndication As New DataTable, dtDiagnosis As New DataTable, iGenFunction As New GenFunction, OpBll As New OpConsultBLL, ocDto As New OpConsultDto
+        Dim ANBll As New AntenatalBLL, DiagBll As New DiagnosisBLL, ssBll As New SettingsBLL, dsett As New DoctorSettingsDto, dtCourse As New DataTable, dtNotes As New DataTable, iGenFunction As New GenFunction, OpBll As New OpConsultBLL, ocDto As New OpConsultDto
         Try
 
             dsett = ssBll.GetDoctorSettings(Request("DoCode"))
@@ -715,11 +715,11 @@ Public Class EMR_AntenatalCard
             ocDto = OpBll.GetOpConsultation(Request("VisitNo"), Request("pt_no"), Request("DoCode"), "N")
             If ocDto.OpnKey > 0 Then
                 hidOPNKey.Value = ocDto.OpnKey
-                dtDiagnosis = ANBll.LoadAntenatalNotes(ocDto.OpnKey, "", "", DateTime.MinValue, DateTime.MinValue, "")
-                If Not dtDiagnosis Is Nothing Then
-                    If dtDiagnosis.Rows.Count > 0 Then
+                dtNotes = ANBll.LoadAntenatalNotes(ocDto.OpnKey, "", "", DateTime.MinValue, DateTime.MinValue, "")
+                If Not dtNotes Is Nothing Then
+                    If dtNotes.Rows.Count > 0 Then
 
-                        With dtDiagnosis.Rows(0)
+                        With dtNotes.Rows(0)
                             If Not IsDBNull(.Item("ANC_HUSNAME")) Then
                                 txtHusband.Value = .Item("ANC_HUSNAME").ToString
 
@@ -784,13 +784,13 @@ Public Class EMR_AntenatalCard
                     End If
                 End If
 
-                dtIndication = ANBll.LoadAntenatalCourse(0, Request("PT_NO").ToString.Trim, "N", CLng(Val(hidStartOPNKey.Value)))
-                Me.rptCourseDetail.DataSource = dtIndication
+                dtCourse = ANBll.LoadAntenatalCourse(0, Request("PT_NO").ToString.Trim, "N", CLng(Val(hidStartOPNKey.Value)))
+                Me.rptCourseDetail.DataSource = dtCourse
                 Me.rptCourseDetail.DataBind()
 
-                Dim dtdiag As New DataTable
-                dtdiag = ANBll.LoadObstetricsRemarks(0, Request("PT_NO").ToString.Trim, CLng(Val(hidStartOPNKey.Value)))
-                Me.rptInvestigations.DataSource = dtdiag
+                Dim dtRemarks As New DataTable
+                dtRemarks = ANBll.LoadObstetricsRemarks(0, Request("PT_NO").ToString.Trim, CLng(Val(hidStartOPNKey.Value)))
+                Me.rptInvestigations.DataSource = dtRemarks
                 Me.rptInvestigations.DataBind()
             End If
 
